@@ -14,12 +14,12 @@ Public Class TemperatureCable
 
     Public Sub New(ByVal SensorList As List(Of DS28EA00))
         If SensorList IsNot Nothing Then
-            ' Sensors are only taken when the list has more than 80 entries. Otherwise Sensors
-            ' stays empty and SerialNumber stays Nothing.
-            If SensorList.Count > 80 Then
+            ' Any found sensor counts. With none, Sensors stays empty and SerialNumber stays
+            ' Nothing.
+            If SensorList.Count > 0 Then
                 Sensors.AddRange(SensorList)
-                ' The cable serial number is copied from the fifth sensor (index 4).
-                SerialNumber = Sensors(4).SerialNumber
+                ' The cable serial number is the first sensor's.
+                SerialNumber = Sensors(0).SerialNumber
             End If
         End If
     End Sub
@@ -34,7 +34,7 @@ Public Class TemperatureCable
     End Function
     Public Function MinimumTemperature() As Double
         If Sensors Is Nothing Then Return 0
-        Dim t As Double = 0
+        Dim t As Double = If(Me.NumberOfSensors > 0, Sensors(0).Temperature, 0)
         For Each snr As DS28EA00 In Sensors
             If snr.Temperature < t Then t = snr.Temperature
         Next
@@ -42,7 +42,7 @@ Public Class TemperatureCable
     End Function
     Public Function MaximumTemperature() As Double
         If Sensors Is Nothing Then Return 0
-        Dim t As Double = 0
+        Dim t As Double = If(Me.NumberOfSensors > 0, Sensors(0).Temperature, 0)
         For Each snr As DS28EA00 In Sensors
             If snr.Temperature > t Then t = snr.Temperature
         Next
@@ -57,6 +57,15 @@ Public Class DS28EA00
     ''' </summary>
     ''' <remarks>This constant is needed to convert the linear array position into the row/column on the display.</remarks>
     Public Const RowSize As Integer = 10 '10 by 10 grid display.  10 columns by 10 rows
+
+    ''' <summary>
+    ''' Family code of the DS28EA00, the two hex digits that lead its serial number.
+    ''' </summary>
+    Public Const FamilyNameString As String = "28"
+    ''' <summary>
+    ''' Marks a bad read. It lies below the lowest reading, -198.4 F.
+    ''' </summary>
+    Public Const INVALID_TEMP_DATA As Double = -999.0
 
     Public Sub New()
         MyBase.New()
@@ -99,6 +108,17 @@ Public Class DS28EA00
             Me._Temperature = value
         End Set
     End Property
+    ''' <summary>
+    ''' Takes a reading: it becomes Temperature and MostRecentTemperature.
+    ''' </summary>
+    Public Sub AddTemp(ByVal value As Double)
+        Me.Temperature = value
+    End Sub
+    Public ReadOnly Property MostRecentTemperature() As Double
+        Get
+            Return Me.Temperature
+        End Get
+    End Property
     Dim _ChainLocation As Integer
     Public Property ChainLocation() As Integer
         Get
@@ -120,6 +140,9 @@ Public Class DS28EA00
         ' This is the position within the row, counting from 0: location 10 gives column 9, and
         ' location 11 gives column 0. Locations 0 and -1 give negative columns.
         Return (index - Me.GridRow() * DS28EA00.RowSize - 1)
+    End Function
+    Public Overrides Function ToString() As String
+        Return Me.SerialNumber
     End Function
     Public Shared Function ReverseSNString(ByVal s As String) As String
         ' The characters are reversed one by one, not in hex pairs, so "28AB" becomes "BA82".

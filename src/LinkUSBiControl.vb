@@ -200,6 +200,36 @@ Public Class LinkUSBiControl
             Logger.LogMessage(Logger.LogLevel.Debug, "LinkUSBiControl: timed out waiting for temperature read stop")
         End If
     End Function
+    Public Enum BusyActions As Integer
+        None
+        FindSensorInProgress
+    End Enum
+    Protected mSensorSearchEnabled As Boolean = False
+    Public ReadOnly Property BusyAction() As BusyActions
+        Get
+            Return If(mFindSensorsEvent.WaitOne(0, False), BusyActions.FindSensorInProgress, BusyActions.None)
+        End Get
+    End Property
+    ''' <summary>
+    ''' True once EnableSensorSearch has started a find, until DisableSensorSearch.
+    ''' </summary>
+    Public ReadOnly Property SensorSearchEnabled() As Boolean
+        Get
+            Return mSensorSearchEnabled
+        End Get
+    End Property
+    Public Sub EnableSensorSearch()
+        mSensorSearchEnabled = True
+        StartFindSensors(Timeout.Infinite)
+    End Sub
+    Public Sub DisableSensorSearch(Optional Wait As Boolean = False)
+        mSensorSearchEnabled = False
+        If Wait Then
+            StopFindSensorsWithWait()
+        Else
+            StopFindSensors()
+        End If
+    End Sub
     Public Sub StopReadTemperatures()
         ' The reset is done directly, for the same reason as StopFindSensors: the read loops check
         ' mReadTempsEvent between sensors.
@@ -275,6 +305,7 @@ Public Class LinkUSBiControl
                 Call SetState(CtrlState.FindingSensors)
                 Dim ranTimer As Boolean = mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
                 Call DoFindSensors()
+                mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
                 mIsIdle = True
                 Call SetState(CtrlState.Idle)
                 Dim mustBeZero As Boolean = mFindSensorsEvent.Reset()  ' when all is said and done, we _must_ reset the Find Sensors event.
@@ -297,6 +328,7 @@ Public Class LinkUSBiControl
                 Else
                     Call DoReadTemperaturesSingleSensor(CType(ce.Data, List(Of DS28EA00)))
                 End If
+                mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
                 Call SetState(CtrlState.Idle)
                 mIsIdle = True
                 Dim ranStop As Boolean = mReadTempsEvent.Reset()
@@ -367,6 +399,7 @@ Public Class LinkUSBiControl
         ' After a successful open, the link is reset and checked again.
         ' ConnectionStatusChanged(True) is raised only when that check passes.
         If IsConnected_() Then
+            mDeviceSerialNumber = mSerialNumber
             RaiseEvent ConnectionStatusChanged(True)
             mIsIdle = True
         Else
@@ -405,8 +438,8 @@ Public Class LinkUSBiControl
                 crc = LinkUSBiComm.CalculateCrc8(LinkUSBiComm.HexToBytes(strSerialNumber), 7)
                 If Convert.ToInt32(strSerialNumber.Substring(14, 2), 16) = crc Then
                     Logger.Log(Logger.LogLevel.Debug, "Sensor serial number CRC check passed")
-                    ' Position is 1-based, in the order the search finds the sensors.
-                    sensor.Position = lsDevices.Count + 1
+                    ' ChainLocation is 1-based, in the order the search finds the sensors.
+                    sensor.ChainLocation = lsDevices.Count + 1
                     lsDevices.Add(sensor)
                     Logger.Log(Logger.LogLevel.Debug, "Sensor added. Current count: {1}   Serial: {0}", sensor.SerialNumber, lsDevices.Count.ToString())
                     RaiseEvent SensorFound(sensor)

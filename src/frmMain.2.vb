@@ -22,10 +22,10 @@ Partial Public Class frmMain
         End If
 
         _temperatureCable = New TemperatureCable(sensors)
-        lblStatus.Text = String.Format("Found {0} Sub-Sensors", _temperatureCable.SubSensorCount.ToString())
+        lblTesterStatus.Text = String.Format("Found {0} Sub-Sensors", _temperatureCable.NumberOfSensors.ToString())
 
         ' With no sub-sensors an error is shown and no further search is started.
-        If _temperatureCable.SubSensorCount = 0 Then
+        If _temperatureCable.NumberOfSensors = 0 Then
             ' Uh oh, no sub-sensors.
             MessageBox.Show("No Sub-Sensors Found", "Sub-Sensors Not Found", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
         ElseIf _readState = ToFind.SubSensors Then
@@ -33,7 +33,7 @@ Partial Public Class frmMain
             ' again over that list starts the temperature pass, with the counter cleared.
             _sensorCount = 0
             _readState = ToFind.Temp
-            _linkUsbControl.StartSensorSearch(_temperatureCable.Sensors, True)
+            _linkUsbControl.StartReadTemperatures(_temperatureCable.Sensors, System.Threading.Timeout.Infinite)
         End If
 
     End Sub
@@ -49,10 +49,10 @@ Partial Public Class frmMain
             Return
         End If
 
-        ' Every SensorNumber reported must have a label in _labelsByIndex, or the lookup throws
+        ' Every ChainLocation reported must have a label in _labelsByIndex, or the lookup throws
         ' KeyNotFoundException.
-        SetLabelState(_labelsByIndex.Item(sensor.SensorNumber), sensor.ToString(), Color.Black, Color.Gainsboro)
-        lblStatus.Text = String.Format("Found {0} Sub-Sensors", sensor.SensorNumber.ToString())
+        SetLabelState(_labelsByIndex.Item(sensor.ChainLocation), sensor.ToString(), Color.Black, Color.Gainsboro)
+        lblTesterStatus.Text = String.Format("Found {0} Sub-Sensors", sensor.ChainLocation.ToString())
     End Sub
 
     ''' <summary>
@@ -76,18 +76,18 @@ Partial Public Class frmMain
 
         If _linkUsbControl IsNot Nothing Then
 
-            If _linkUsbControl.Connected Then
+            If _linkUsbControl.IsConnected Then
 
-                ' Clicking while a search is running re-enables it and leaves the labels as they
-                ' are. Otherwise the display is cleared and searching is stopped.
-                If _linkUsbControl.BusyAction = LinkUSBiControl.BusyActions.FindSensorInProgress Then
+                ' A click while no search is running starts one. A click during a search clears
+                ' the display and stops it.
+                If _linkUsbControl.BusyAction <> LinkUSBiControl.BusyActions.FindSensorInProgress Then
                     _linkUsbControl.EnableSensorSearch()
                     Return
                 End If
 
                 lblCurrentTempsTitle.Text = "Current Temps"
-                btnSearch.Text = "Search for Sensors"
-                lblStatus.Text = ""
+                btnFindSensors.Text = "Search for Sensors"
+                lblTesterStatus.Text = ""
                 ResetSensorLabels()
                 _linkUsbControl.DisableSensorSearch(True)
 
@@ -109,7 +109,7 @@ Partial Public Class frmMain
 
         If _linkUsbControl IsNot Nothing Then
 
-            If _linkUsbControl.Connected AndAlso _temperatureCable IsNot Nothing Then
+            If _linkUsbControl.IsConnected AndAlso _temperatureCable IsNot Nothing Then
 
                 ' If a search is still running when the timer ticks, searching is disabled and
                 ' this tick starts nothing new.
@@ -118,7 +118,7 @@ Partial Public Class frmMain
                     Return
                 End If
 
-                btnSearch.Text = "Search for Sensors"
+                btnFindSensors.Text = "Search for Sensors"
                 lblCurrentTempsTitle.Text = "Current Temps"
 
                 ' The counter wraps back to ToFind.SubSensors once it passes ToFind.Temp.
@@ -127,7 +127,7 @@ Partial Public Class frmMain
                     _sensorCount = ToFind.SubSensors
                 End If
 
-                _linkUsbControl.StartSensorSearch(_temperatureCable.Sensors, True)
+                _linkUsbControl.StartReadTemperatures(_temperatureCable.Sensors, System.Threading.Timeout.Infinite)
             End If
 
         End If
@@ -138,13 +138,13 @@ Partial Public Class frmMain
 
         If _linkUsbControl IsNot Nothing Then
 
-            If _linkUsbControl.Connected Then
+            If _linkUsbControl.IsConnected Then
 
                 If _linkUsbControl.SensorSearchEnabled Then
                     ResetSensorLabels()
                     lblCurrentTempsTitle.Text = "Current Temps"
-                    btnSearch.Text = "Search for Sensors"
-                    lblStatus.Text = ""
+                    btnFindSensors.Text = "Search for Sensors"
+                    lblTesterStatus.Text = ""
                     ' Returning to ToFind.SubSensors makes the next finished search start a fresh
                     ' temperature pass.
                     _readState = ToFind.SubSensors
@@ -163,9 +163,9 @@ Partial Public Class frmMain
         Dim connectionStatus As String = "No LinkUSBi Device Found"
 
         If _linkUsbControl IsNot Nothing Then
-            ' The colours follow IsUsbConnected, while the text shows ConnectedDevice.
+            ' The colours follow IsUsbConnected, while the text shows DeviceSerialNumber.
             isConnected = IsUsbConnected
-            connectionStatus = _linkUsbControl.ConnectedDevice
+            connectionStatus = _linkUsbControl.DeviceSerialNumber
         End If
 
         lblConnectionStatus.Text = String.Format("Connected Device: {0}", connectionStatus)

@@ -100,9 +100,9 @@ Partial Public Class frmMain
 
             ' Integer division puts labels 1 to 5 on row 0 and labels 6 to 10 on row 1.
             Dim row As Integer = (i - 1) \ 5
-            ' Labels fill columns 1 to 5 and column 0 is never used: i = 5 gives row 0, column
-            ' 5, and i = 7 gives row 1, column 2.
-            Dim column As Integer = i - row * 5
+            ' Labels fill columns 0 to 4: i = 5 gives row 0, column 4, and i = 7 gives row 1,
+            ' column 1.
+            Dim column As Integer = i - row * 5 - 1
 
             Dim newlbl As Label = New Label
             newlbl.Name = "lblTemp" & i.ToString()
@@ -186,7 +186,7 @@ Partial Public Class frmMain
 
             'sensor read finished
             'update UI
-            lblMinMax.Text = "Min / Max / Avg:" & _temperatureCable.MinTemperature.ToString(" 0.0") & _temperatureCable.MaxTemperature.ToString(" 0.0") & _temperatureCable.AverageTemperature.ToString(" 0.0")
+            lblMinMax.Text = "Min / Max / Avg:" & _temperatureCable.MinimumTemperature.ToString(" 0.0") & _temperatureCable.MaximumTemperature.ToString(" 0.0") & _temperatureCable.AverageTemperature.ToString(" 0.0")
 
             ' A finished pass in StateReadingTemps starts a second pass as StateCableTest, and
             ' the end of that pass gives StateDone. Any other state leaves _readState
@@ -197,7 +197,7 @@ Partial Public Class frmMain
                 ' The count is reset before the second pass starts, so it does not carry over
                 ' from the first pass.
                 _sensorCount = 0
-                _linkUsbControl.ReadTemperatures(_temperatureCable.Sensors, 1)
+                _linkUsbControl.StartReadTemperatures(_temperatureCable.Sensors, System.Threading.Timeout.Infinite)
 
             ElseIf _readState = StateCableTest Then
 
@@ -224,13 +224,13 @@ Partial Public Class frmMain
             'update the label of this sensor with its temperature
             If sensor.Temperature >= 0.0 AndAlso sensor.Temperature <= 50.0 Then
                 ' Readings from 0.0 to 50.0 inclusive show green and all others red.
-                ' sensor.Index must be a key from 1 to 10, or Item throws.
-                SetLabelState(_labelsByIndex.Item(sensor.Index), sensor.Temperature.ToString(" 0.0"), Color.White, Color.Green)
+                ' sensor.ChainLocation must be a key from 1 to 10, or Item throws.
+                SetLabelState(_labelsByIndex.Item(sensor.ChainLocation), sensor.Temperature.ToString(" 0.0"), Color.White, Color.Green)
             Else
-                SetLabelState(_labelsByIndex.Item(sensor.Index), sensor.Temperature.ToString(" 0.0"), Color.White, Color.Red)
+                SetLabelState(_labelsByIndex.Item(sensor.ChainLocation), sensor.Temperature.ToString(" 0.0"), Color.White, Color.Red)
             End If
 
-            lblReadingsensorNumber.Text = "Reading Sensor #: " & CStr(sensor.Index)
+            lblReadingsensorNumber.Text = "Reading Sensor #: " & CStr(sensor.ChainLocation)
 
         End If
 
