@@ -94,6 +94,12 @@ Friend NotInheritable Class Window
         Return Ui(Function() Form.lblConnectionStatus.Text & "/" & Form.lblConnectionStatus.BackColor.Name)
     End Function
 
+    ''' <summary>Clicks the search button and waits for the read states to reach StateDone.</summary>
+    Public Sub SearchUntilDone()
+        Click(Form.btnFindSensors)
+        WaitUntil(Function() ReadState() = 4, "StateDone")
+    End Sub
+
     Public Sub WaitUntil(condition As Func(Of Boolean), what As String, Optional timeout_ms As Integer = 15000)
         Bus.WaitUntil(Function() Ui(condition), what, timeout_ms)
     End Sub

@@ -49,8 +49,7 @@ Public Class WindowTests
     <Fact>
     Public Sub FirstSearch_RunsTheTemperatureThenTheCableTestPass()
         Using w As Window = Connect()
-            w.Click(w.Form.btnFindSensors)
-            w.WaitUntil(Function() Field(Of Integer)(w.Form, "_readState") = 4, "StateDone")
+            w.SearchUntilDone()
             Assert.Equal({"41.0/Green", "77.0/Red", "13.8/Green", Empty}, w.Labels().Take(4))
             Assert.Equal("Reading Sensor #: 3", w.Ui(Function() w.Form.lblReadingsensorNumber.Text))
             Assert.Equal("Min / Max / Avg: 13.8 77.0 43.9", w.Ui(Function() w.Form.lblMinMax.Text))
@@ -91,16 +90,14 @@ Public Class WindowTests
     <Fact>
     Public Sub Disconnect_ClearsTheDisplaySoTheNextSearchReadsAgain()
         Using w As Window = Connect()
-            w.Click(w.Form.btnFindSensors)
-            w.WaitUntil(Function() Field(Of Integer)(w.Form, "_readState") = 4, "StateDone")
+            w.SearchUntilDone()
             w.Click(w.Form.btnDisconnect)
             Assert.Equal(Enumerable.Repeat(Empty, 10), w.Labels())
             Assert.Equal("", w.Ui(Function() w.Form.lblTesterStatus.Text))
             Assert.False(w.Control().SensorSearchEnabled)
             Assert.Equal(0, w.ReadState())
             Bus.Write(A & " 20")
-            w.Click(w.Form.btnFindSensors)
-            w.WaitUntil(Function() Field(Of Integer)(w.Form, "_readState") = 4, "StateDone again")
+            w.SearchUntilDone()
             Assert.Equal("68.0/Red", w.Labels()(0))
         End Using
     End Sub
@@ -108,8 +105,7 @@ Public Class WindowTests
     <Fact>
     Public Sub ReadingTimer_ReadsTheNewValues()
         Using w As Window = Connect()
-            w.Click(w.Form.btnFindSensors)
-            w.WaitUntil(Function() Field(Of Integer)(w.Form, "_readState") = 4, "StateDone")
+            w.SearchUntilDone()
             Bus.Write(A & " 10", B & " 30", C & " -5")
             w.Form.Invoke(New MethodInvoker(Sub() w.Form.tmrReading.Interval = 1000))
             w.WaitUntil(Function() w.Form.lblMinMax.Text = "Min / Max / Avg: 23.0 86.0 53.0", "the new figures")
