@@ -420,16 +420,16 @@ Public Class LinkUSBiControl
             Dim intResetStatus As Integer = m1WireComm.Reset()
             m1WireComm.ResetSearch()
             bDone = False
-            ' The find event is checked on every pass because StopFindSensors resets it from the
-            ' caller's thread. That reset is the only way to end a running search early, since the
-            ' queued stop event is not dequeued until this sub returns.
+            ' The find event is checked on every pass because StopFindSensors and the process
+            ' time-out reset it from their own threads. That reset is the only way to end a running
+            ' search early, since a queued event is not dequeued until this sub returns.
             Do While Not bDone AndAlso mFindSensorsEvent.WaitOne(0, False)
                 strSerialNumber = ""
                 Dim intSearchResetStatus As Integer = m1WireComm.Reset()
                 m1WireComm.FindNextDevice(strSerialNumber)
                 If String.IsNullOrWhiteSpace(strSerialNumber) Then
                     Logger.Log(Logger.LogLevel.Debug, "No more sensors detected. Sensors found: {0}", lsDevices.Count)
-                    Return
+                    Exit Do
                 End If
                 Logger.Log(Logger.LogLevel.Debug, "Sensor Detected: Serial number: {0}", strSerialNumber)
                 sensor = New DS28EA00(strSerialNumber)
@@ -516,7 +516,7 @@ Public Class LinkUSBiControl
             Catch ex As Exception
                 Logger.Log(Logger.LogLevel.Debug, "Exception conversions temp reading")
                 DumpCallStack()
-                Return
+                Throw
             End Try
         Catch ex As Exception
             Logger.Log(Logger.LogLevel.Error, "LinkUSBiControl: exception reading temperatures: {0}", ex.Message)
@@ -560,7 +560,7 @@ Public Class LinkUSBiControl
             Catch ex As Exception
                 Logger.Log(Logger.LogLevel.Debug, "Exception conversions temp reading")
                 DumpCallStack()
-                Return
+                Throw
             End Try
         Catch ex As Exception
             Logger.Log(Logger.LogLevel.Error, "LinkUSBiControl: exception reading temperatures: {0}", ex.Message)
@@ -623,8 +623,11 @@ Public Class LinkUSBiControl
     End Function
 
     Private Sub ProcessTimedOut(o As Object)
-        ' This runs on a timer thread-pool thread. It only queues an event so that every state
-        ' change stays on the worker thread.
+        ' This runs on a timer thread-pool thread. It ends a running pass the way a stop does, by
+        ' resetting its event, and queues an event so that every state change stays on the worker
+        ' thread.
+        mFindSensorsEvent.Reset()
+        mReadTempsEvent.Reset()
         mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.ProcessTimeout))
     End Sub
 

@@ -20,11 +20,11 @@ Public Class ControlTests
         Return found
     End Function
 
-    Private Shared Sub Read(control As LinkUSBiControl, sensors As List(Of DS28EA00))
+    Private Shared Sub Read(control As LinkUSBiControl, sensors As List(Of DS28EA00), Optional timeout_ms As Integer = Timeout.Infinite)
         Dim finished As Boolean = False
         Dim handler As LinkUSBiControl.TemperatureReadFinishedDelegate = Sub(read) finished = True
         AddHandler control.TemperatureReadFinished, handler
-        control.StartReadTemperatures(sensors, Timeout.Infinite)
+        control.StartReadTemperatures(sensors, timeout_ms)
         WaitUntil(Function() finished, "the read")
         RemoveHandler control.TemperatureReadFinished, handler
     End Sub
@@ -50,6 +50,12 @@ Public Class ControlTests
             ' Two sensors take 500 ms each: a stop given 100 ms is not in time.
             Assert.False(control.StopReadTemperaturesWithWait(100))
             Assert.True(control.StopReadTemperaturesWithWait())
+            ' A pass's time-out ends it after the sensor being read, and faults the control.
+            Bus.Write(A & " 25", B & " 25")
+            Read(control, sensors, 300)
+            Assert.Equal(77.0, sensors(0).Temperature, 3)
+            Assert.NotEqual(77.0, sensors(1).Temperature)
+            WaitUntil(Function() control.CurrentState = LinkUSBiControl.CtrlState.Faulted, "the time-out")
         Finally
             control.Disconnect()
         End Try
@@ -94,8 +100,11 @@ Public Class ControlTests
             Assert.Equal(DS28EA00.INVALID_TEMP_DATA, sensors(1).Temperature)
             ' One sensor is read through a single convert-all.
             Bus.Write(A & " -55")
-            Read(control, sensors.Take(1).ToList())
+            Read(control, sensors.Take(1).ToList(), 1000)
             Assert.Equal(-67.0, sensors(0).Temperature, 3)
+            ' A pass that ended well is not timed out afterwards.
+            Thread.Sleep(800)
+            Assert.Equal(LinkUSBiControl.CtrlState.Idle, control.CurrentState)
         Finally
             control.Disconnect()
         End Try
