@@ -184,7 +184,7 @@ Public Class LinkUSBiControl
     Public Sub StopFindSensors()
         ' The reset must happen here, directly, rather than through the queue. The worker is busy
         ' inside DoFindSensors and will not read the queue until the search ends.
-        Dim ranStop As Boolean = mFindSensorsEvent.Reset()
+        mFindSensorsEvent.Reset()
         mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.SensorFindStop))
     End Sub
     Public Sub StartReadTemperatures(SensorList As List(Of DS28EA00), TimeOut_ms As Integer)
@@ -253,7 +253,7 @@ Public Class LinkUSBiControl
                 If ShutDownEvent.WaitOne(0, False) Then
                     ' Shut down
                     Done = True
-                    Dim ranStop As Boolean = mPollReaderEvent.Reset()
+                    mPollReaderEvent.Reset()
                 Else
                     ' Queued events are handled only while connected. Until then every pass tries
                     ' to detect an adapter and connect to it.
@@ -292,7 +292,7 @@ Public Class LinkUSBiControl
         Loop Until Done
         ' Closing at exit always raises ConnectionStatusChanged(False), even if the adapter was
         ' never connected.
-        Dim ignore As Integer = ResetComm()
+        Call ResetComm()
         Call SetState(CtrlState.Idle)
     End Sub
     Private Sub ProcessEvent(ce As CtrlEvent)
@@ -300,23 +300,23 @@ Public Class LinkUSBiControl
             ' The search runs on the worker thread inside this call, so no other queued event is
             ' processed until it finishes.
             Case CtrlEventId.SensorFindStart
-                Dim ranStart As Boolean = mFindSensorsEvent.Set()
+                mFindSensorsEvent.Set()
                 mIsIdle = False
                 Call SetState(CtrlState.FindingSensors)
-                Dim ranTimer As Boolean = mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
+                mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
                 Call DoFindSensors()
                 mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
                 mIsIdle = True
                 Call SetState(CtrlState.Idle)
-                Dim mustBeZero As Boolean = mFindSensorsEvent.Reset()  ' when all is said and done, we _must_ reset the Find Sensors event.
+                mFindSensorsEvent.Reset()  ' when all is said and done, we _must_ reset the Find Sensors event.
             Case CtrlEventId.SensorFindStop
-                Dim ranTimer As Boolean = mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
-                Dim ranStop As Boolean = mFindSensorsEvent.Reset()
+                mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
+                mFindSensorsEvent.Reset()
                 Call SetState(CtrlState.Idle)
                 mIsIdle = True
-                Dim ranSet As Boolean = mSensorFindStopped.Set()    ' set the event telling modules that find sensor has stopped and they may now start
+                mSensorFindStopped.Set()    ' set the event telling modules that find sensor has stopped and they may now start
             Case CtrlEventId.TempReadStart
-                Dim ranStart As Boolean = mReadTempsEvent.Set()
+                mReadTempsEvent.Set()
                 mIsIdle = False
                 Call SetState(CtrlState.ReadingTemperatures)
                 mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
@@ -331,16 +331,16 @@ Public Class LinkUSBiControl
                 mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
                 Call SetState(CtrlState.Idle)
                 mIsIdle = True
-                Dim ranStop As Boolean = mReadTempsEvent.Reset()
+                mReadTempsEvent.Reset()
             Case CtrlEventId.TempReadStop
-                Dim ranTimer As Boolean = mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
+                mProcessTimeOutTimer.Change(Timeout.Infinite, Timeout.Infinite)
                 mReadTempsEvent.Reset()
                 Call SetState(CtrlState.Idle)
                 mIsIdle = True
-                Dim ranSet As Boolean = mTempReadStopped.Set()
+                mTempReadStopped.Set()
             Case CtrlEventId.ProcessTimeout
                 mIsIdle = True
-                Dim ranStop As Boolean = mPollReaderEvent.Reset()
+                mPollReaderEvent.Reset()
                 Call SetState(CtrlState.Faulted)
             Case CtrlEventId.SensorFound
             Case CtrlEventId.TempRead
@@ -403,7 +403,7 @@ Public Class LinkUSBiControl
             RaiseEvent ConnectionStatusChanged(True)
             mIsIdle = True
         Else
-            Dim ignore As Integer = ResetComm()
+            Call ResetComm()
             Exit Sub
         End If
     End Sub
@@ -417,7 +417,7 @@ Public Class LinkUSBiControl
         Dim crc As Integer
         Dim strSearchStatus As String
         Try
-            Dim intResetStatus As Integer = m1WireComm.Reset()
+            m1WireComm.Reset()
             m1WireComm.ResetSearch()
             bDone = False
             ' The find event is checked on every pass because StopFindSensors and the process
@@ -425,7 +425,7 @@ Public Class LinkUSBiControl
             ' search early, since a queued event is not dequeued until this sub returns.
             Do While Not bDone AndAlso mFindSensorsEvent.WaitOne(0, False)
                 strSerialNumber = ""
-                Dim intSearchResetStatus As Integer = m1WireComm.Reset()
+                m1WireComm.Reset()
                 m1WireComm.FindNextDevice(strSerialNumber)
                 If String.IsNullOrWhiteSpace(strSerialNumber) Then
                     Logger.Log(Logger.LogLevel.Debug, "No more sensors detected. Sensors found: {0}", lsDevices.Count)
@@ -463,7 +463,7 @@ Public Class LinkUSBiControl
                     End If
                 End If
             Loop
-            Dim intEndResetStatus As Integer = m1WireComm.Reset()
+            m1WireComm.Reset()
             sw.Stop()
             Logger.Log(Logger.LogLevel.Debug, "----------------------------------------")
             Logger.Log(Logger.LogLevel.Debug, "Sensor Find done")
@@ -486,7 +486,7 @@ Public Class LinkUSBiControl
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Try
             Logger.Log(Logger.LogLevel.Debug, "Starting reading temperatures")
-            Dim resetStatus As Integer = m1WireComm.Reset()
+            m1WireComm.Reset()
 
             Try
                 Logger.Log(Logger.LogLevel.Debug, "Requesting temperature convert")
@@ -496,7 +496,7 @@ Public Class LinkUSBiControl
                     If Not mReadTempsEvent.WaitOne(0, False) Then
                         Exit For
                     End If
-                    Dim sensorResetStatus As Integer = m1WireComm.Reset()
+                    m1WireComm.Reset()
                     m1WireComm.Write(s.SerialNumber)
                     Thread.Sleep(TCOM_MS)
                     ' AddTemp is called for every attempt, so a bad reading is stored before each
@@ -532,10 +532,10 @@ Public Class LinkUSBiControl
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Try
             Logger.Log(Logger.LogLevel.Debug, "Starting reading temperatures")
-            Dim resetStatus As Integer = m1WireComm.Reset()
+            m1WireComm.Reset()
             ' A single convert command, followed by one TCOM_MS wait, serves every sensor on the
             ' bus.
-            Dim convertStatus As Integer = m1WireComm.ConvertAll()
+            m1WireComm.ConvertAll()
             Thread.Sleep(TCOM_MS)
             m1WireComm.Reset()
 
@@ -578,7 +578,7 @@ Public Class LinkUSBiControl
         ' Serial numbers with another family code are never read, and INVALID_TEMP_DATA is
         ' returned for them.
         If HexValue.Substring(0, 2) = DS28EA00.FamilyNameString Then
-            Dim resetStatus As Integer = m1WireComm.Reset()
+            m1WireComm.Reset()
             Dim sw As Stopwatch = Stopwatch.StartNew()
             s = m1WireComm.ReadScratchpad(HexValue)
             sw.Stop()
@@ -632,7 +632,7 @@ Public Class LinkUSBiControl
     End Sub
 
     Private Function IsConnected_() As Boolean
-        Dim ResetStatus As Boolean = m1WireComm.ResetComm(Nothing)
+        m1WireComm.ResetComm(Nothing)
         Return m1WireComm.CheckConnection(Nothing)
     End Function
 
