@@ -100,7 +100,7 @@ Public Class LinkUSBiControl
     End Sub
 
     Public Event ConnectionStatusChanged As ConnectionStatusChangedDelegate
-    Public Event MultipeDevicesAttahced As EventHandler
+    Public Event MultipleDevicesAttached As EventHandler
 
     Public Property ComPort() As String
         Get
@@ -374,7 +374,7 @@ Public Class LinkUSBiControl
         End If
         ' Only the first responding adapter is used. This event just reports that others exist.
         If NumDevicesFound > 1 Then
-            RaiseEvent MultipeDevicesAttahced(Me, EventArgs.Empty)
+            RaiseEvent MultipleDevicesAttached(Me, EventArgs.Empty)
         End If
         Call ConnectToReader()
     End Sub
@@ -398,7 +398,7 @@ Public Class LinkUSBiControl
         End If
         ' After a successful open, the link is reset and checked again.
         ' ConnectionStatusChanged(True) is raised only when that check passes.
-        If IsConnected_() Then
+        If ResetAndCheckConnection() Then
             mDeviceSerialNumber = mSerialNumber
             RaiseEvent ConnectionStatusChanged(True)
             mIsIdle = True
@@ -631,7 +631,7 @@ Public Class LinkUSBiControl
         mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.ProcessTimeout))
     End Sub
 
-    Private Function IsConnected_() As Boolean
+    Private Function ResetAndCheckConnection() As Boolean
         m1WireComm.ResetComm(Nothing)
         Return m1WireComm.CheckConnection(Nothing)
     End Function

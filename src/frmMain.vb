@@ -139,9 +139,8 @@ Partial Public Class frmMain
             AddHandler .SensorFound, AddressOf OnSensorFound
             AddHandler .SensorFindFinished, AddressOf OnSensorsFindFinished
             AddHandler .TemperatureRead, AddressOf HandleTemperatureRead
-            ' The read-finished event goes to HandleSensorsFound, which moves the read state
-            ' machine on.
-            AddHandler .TemperatureReadFinished, AddressOf HandleSensorsFound
+            ' HandleTemperatureReadFinished moves the read state machine on.
+            AddHandler .TemperatureReadFinished, AddressOf HandleTemperatureReadFinished
 
             .StartConnectionThread()
 
@@ -174,14 +173,14 @@ Partial Public Class frmMain
 
 #Region "THREAD PROCESSES"
 
-    Private Sub HandleSensorsFound(ByVal sensors As System.Collections.Generic.List(Of DS28EA00))
+    Private Sub HandleTemperatureReadFinished(ByVal sensors As System.Collections.Generic.List(Of DS28EA00))
 
         ' The control raises this event off the UI thread. BeginInvoke queues this handler
         ' onto the UI thread without blocking the raising thread, and the call lands in the
         ' Else branch.
         If Me.InvokeRequired Then
             'call again
-            Me.BeginInvoke(New LinkUSBiControl.TemperatureReadFinishedDelegate(AddressOf HandleSensorsFound), sensors)
+            Me.BeginInvoke(New LinkUSBiControl.TemperatureReadFinishedDelegate(AddressOf HandleTemperatureReadFinished), sensors)
         Else
 
             'sensor read finished
