@@ -35,7 +35,7 @@ Public Class LinkUSBiControl
     Protected Const MIN_WAKEUP_INTERVAL_MS As Integer = 10000
     Protected Const MAX_WAKEUP_INTERVAL_MS As Integer = 60000
     Protected Const DEFAULT_WAKEUP_INTERVAL_MS As Integer = 60000
-    Protected mWakeupInterval As Integer = 60000
+    Protected mWakeupInterval As Integer = DEFAULT_WAKEUP_INTERVAL_MS
     Private Const TCOM_MS As Integer = 500
     Private Const T_BUS_AFTER_RESET_US As Integer = 300
     Protected m1WireComm As New LinkUSBiComm
@@ -441,7 +441,7 @@ Public Class LinkUSBiControl
                     ' ChainLocation is 1-based, in the order the search finds the sensors.
                     sensor.ChainLocation = lsDevices.Count + 1
                     lsDevices.Add(sensor)
-                    Logger.Log(Logger.LogLevel.Debug, "Sensor added. Current count: {1}   Serial: {0}", sensor.SerialNumber, lsDevices.Count.ToString())
+                    Logger.Log(Logger.LogLevel.Debug, "Sensor added. Current count: {1}   Serial: {0}", sensor.SerialNumber, lsDevices.Count)
                     RaiseEvent SensorFound(sensor)
                     strSearchStatus = m1WireComm.GetSearchStatus()
                     ' Only "LAST" ends the search. "MORE" and any other status value both go on to
@@ -467,7 +467,7 @@ Public Class LinkUSBiControl
             sw.Stop()
             Logger.Log(Logger.LogLevel.Debug, "----------------------------------------")
             Logger.Log(Logger.LogLevel.Debug, "Sensor Find done")
-            Logger.Log(Logger.LogLevel.Debug, "Found {0} sensors. Elapsed time: {1}", lsDevices.Count, sw.ElapsedMilliseconds.ToString())
+            Logger.Log(Logger.LogLevel.Debug, "Found {0} sensors. Elapsed time: {1}", lsDevices.Count, sw.ElapsedMilliseconds)
             index = 1
             For Each s As DS28EA00 In lsDevices
                 Logger.Log(Logger.LogLevel.Debug, "Sensor {0}: {1}", index, s.SerialNumber)
@@ -524,7 +524,7 @@ Public Class LinkUSBiControl
             DumpCallStack()
         End Try
         sw.Stop()
-        Logger.Log(Logger.LogLevel.Debug, "Reading temperatures finished for {0} sensors. Elapsed time: {1}", Sensors.Count.ToString(), sw.ElapsedMilliseconds.ToString())
+        Logger.Log(Logger.LogLevel.Debug, "Reading temperatures finished for {0} sensors. Elapsed time: {1}", Sensors.Count, sw.ElapsedMilliseconds)
         RaiseEvent TemperatureReadFinished(Sensors)
     End Sub
 
@@ -569,7 +569,7 @@ Public Class LinkUSBiControl
         End Try
         sw.Stop()
 
-        Logger.Log(Logger.LogLevel.Debug, "Reading temperatures finished for {0} sensors. Elapsed time: {1}", Sensors.Count.ToString(), sw.ElapsedMilliseconds.ToString())
+        Logger.Log(Logger.LogLevel.Debug, "Reading temperatures finished for {0} sensors. Elapsed time: {1}", Sensors.Count, sw.ElapsedMilliseconds)
         RaiseEvent TemperatureReadFinished(Sensors)
     End Sub
     Private Function ConvertTemp(HexValue As String) As Double
@@ -582,7 +582,7 @@ Public Class LinkUSBiControl
             Dim sw As Stopwatch = Stopwatch.StartNew()
             s = m1WireComm.ReadScratchpad(HexValue)
             sw.Stop()
-            Logger.Log(Logger.LogLevel.Debug, "Scratchpad read. Elapsed Time: {0}", sw.ElapsedMilliseconds.ToString())
+            Logger.Log(Logger.LogLevel.Debug, "Scratchpad read. Elapsed Time: {0}", sw.ElapsedMilliseconds)
             Dim crc As Integer
             Dim lsb As String
             ' The CRC covers the first eight scratchpad bytes and is checked against the ninth

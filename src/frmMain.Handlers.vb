@@ -22,12 +22,12 @@ Partial Public Class frmMain
         End If
 
         _temperatureCable = New TemperatureCable(sensors)
-        lblTesterStatus.Text = String.Format("Found {0} Sub-Sensors", _temperatureCable.NumberOfSensors.ToString())
+        lblTesterStatus.Text = String.Format("Found {0} Sub-Sensors", _temperatureCable.NumberOfSensors)
 
         ' With no sub-sensors an error is shown and no further search is started.
         If _temperatureCable.NumberOfSensors = 0 Then
             ' Uh oh, no sub-sensors.
-            MessageBox.Show("No Sub-Sensors Found", "Sub-Sensors Not Found", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+            MessageBox.Show("No Sub-Sensors Found", "Sub-Sensors Not Found", MessageBoxButtons.OK, MessageBoxIcon.Error)
         ElseIf _readState = ToFind.SubSensors Then
             ' The first pass only lists the sub-sensors. Switching to ToFind.Temp and searching
             ' again over that list starts the temperature pass, with the counter cleared.
@@ -52,7 +52,7 @@ Partial Public Class frmMain
         ' Every ChainLocation reported must have a label in _labelsByIndex, or the lookup throws
         ' KeyNotFoundException.
         SetLabelState(_labelsByIndex.Item(sensor.ChainLocation), sensor.ToString(), Color.Black, Color.Gainsboro)
-        lblTesterStatus.Text = String.Format("Found {0} Sub-Sensors", sensor.ChainLocation.ToString())
+        lblTesterStatus.Text = String.Format("Found {0} Sub-Sensors", sensor.ChainLocation)
     End Sub
 
     ''' <summary>

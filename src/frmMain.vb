@@ -229,7 +229,7 @@ Partial Public Class frmMain
                 SetLabelState(_labelsByIndex.Item(sensor.ChainLocation), sensor.Temperature.ToString(" 0.0"), Color.White, Color.Red)
             End If
 
-            lblReadingsensorNumber.Text = "Reading Sensor #: " & CStr(sensor.ChainLocation)
+            lblReadingsensorNumber.Text = "Reading Sensor #: " & sensor.ChainLocation
 
         End If
 
