@@ -96,10 +96,7 @@ Public Class DS28EA00
         End Set
     End Property
 
-    ''' <summary>
-    ''' VB names ignore case, so this is the same field the constructor sets as _Temperature.
-    ''' </summary>
-    Dim _temperature As Double
+    Dim _Temperature As Double
     Public Property Temperature() As Double
         Get
             Return Me._Temperature
